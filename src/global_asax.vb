@@ -1,0 +1,8 @@
+Namespace ASP
+
+    ' The application class that the page's ApplicationInstance names.
+    Public Class global_asax
+        Inherits HttpApplication
+    End Class
+
+End Namespace
