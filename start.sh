@@ -4,6 +4,7 @@
 set -e
 cd "$(dirname "$0")"
 port=8080
+fastcgi_port=9000
 service postgresql start >/dev/null
 sql() { runuser -u postgres -- psql -qtAc "$1"; }
 [ -n "$(sql "SELECT 1 FROM pg_roles WHERE rolname = 'popup'")" ] || sql "CREATE ROLE popup LOGIN PASSWORD 'popup'"
@@ -21,16 +22,16 @@ http {
     server {
         listen 127.0.0.1:$port;
         root $PWD/src;
-        location / { include /etc/nginx/fastcgi.conf; fastcgi_pass 127.0.0.1:9000; }
+        location / { include /etc/nginx/fastcgi.conf; fastcgi_pass 127.0.0.1:$fastcgi_port; }
     }
 }
 CONF
-fastcgi-mono-server4 /applications=/:"$PWD/src/" /socket=tcp:127.0.0.1:9000 &
+fastcgi-mono-server4 /applications=/:"$PWD/src/" /socket=tcp:127.0.0.1:$fastcgi_port &
 pids=$!
 nginx -p "$run" -c "$run/nginx.conf" -g 'daemon off;' &
 pids="$pids $!"
 trap 'kill $pids; wait; rm -rf "$run"' EXIT
 trap exit INT TERM
-until (exec 3<>/dev/tcp/127.0.0.1/9000) 2>/dev/null; do sleep 0.5; done
+until (exec 3<>/dev/tcp/127.0.0.1/$fastcgi_port) 2>/dev/null; do sleep 0.5; done
 echo "Serving http://127.0.0.1:$port/loggedoutpopup.aspx"
 wait
