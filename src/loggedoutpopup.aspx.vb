@@ -17,8 +17,7 @@ Public Class loggedoutpopup
 
             Dim rowDialogOptions As DataRow
 
-            Dim dtDialogOptions As New DataTable
-            dtDialogOptions = Passwordstate.SystemSetting.QueryCustomDialogOptions()
+            Dim dtDialogOptions As DataTable = Passwordstate.SystemSetting.QueryCustomDialogOptions()
 
             ' Each row overwrites the labels and logo, so the last row wins. With no rows, the
             ' markup defaults stay.
