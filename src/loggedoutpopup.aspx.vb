@@ -57,7 +57,7 @@ Public Class loggedoutpopup
 
                     Application.Lock()
 
-                    CType(Application("ActiveUsers"), List(Of String)).Remove(Session("UserID"))
+                    activeUsers.Remove(Session("UserID"))
 
                     Application.UnLock()
 
