@@ -97,7 +97,7 @@ Public Class loggedoutpopup
     Protected Sub LoginButton_Click(sender As Object, e As EventArgs) Handles LoginButton.Click
 
         Dim sScript As String = "LogBackIn();"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "myJavaScript", sScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "myJavaScript", sScript, True)
 
     End Sub
 
